@@ -6,10 +6,9 @@ Imports System.Threading
 Public Class UDPListener3
     Implements IDisposable
     ''' <summary>
-    ''' This field is Shared, so a later instance replaces the client that every listener thread
-    ''' reads from.
+    ''' Each listener keeps its own client, bound to its own port.
     ''' </summary>
-    Private Shared m_Client As UdpClient
+    Private m_Client As UdpClient
     Private t As Thread
     Private UDPport As Integer
 
