@@ -137,7 +137,7 @@ Public Class TagTranslate
         If Tag_Typ = "5" Then Bcode = Mid(DecodedTag, 48, 9)
 
         'UT10
-        AssetCategory = CStr(Bin2Dec(Bcode) / 10)
+        If Tag_Typ = "19" Or Tag_Typ = "5" Then AssetCategory = CStr(Bin2Dec(Bcode) / 10)
 
         Bcode = Mid(DecodedTag, 57, 5)
         ' Adding one shifts the five-bit class to the range 1 to 32.
@@ -182,7 +182,7 @@ Public Class TagTranslate
         End If
 
 
-        Owner = AARS918ToOwner(UT1)
+        If Tag_Typ = "19" Or Tag_Typ = "5" Then Owner = AARS918ToOwner(UT1)
 
 
         ' The order is type, version, initials, number, FRA bit, car type, asset category, class,

@@ -17,6 +17,9 @@ Public Class UDPport
 
     Public Sub New(p As Integer)
         port = p
+        ' The port is bound before the thread starts, so a bind failure throws from New to the
+        ' caller.
+        m_Client = New UdpClient(port)
         ListenerThread = New Thread(AddressOf Me.DoListen)
         ListenerThread.Start()
     End Sub
@@ -46,7 +49,6 @@ Public Class UDPport
         ' &HFFFF is HWND_BROADCAST, so each post reaches every top-level window. Receivers get the
         ' same message id only by registering the same string.
         lHdl = &HFFFF
-        m_Client = New UdpClient(port)
         Try
 
 

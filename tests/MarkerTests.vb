@@ -89,6 +89,10 @@ Public Class MarkerTests
                 reader.ProcessWM(Message.Create(m.hwnd, m.message, m.wParam, m.lParam))
             Next
             Assert.Equal({"start 3", "end 1", "wheel 2"}, heard.ToArray())
+            Using holder As New UdpClient() With {.ExclusiveAddressUse = True}
+                holder.Client.Bind(New IPEndPoint(IPAddress.Any, 6103))
+                Assert.Throws(Of SocketException)(Function() New UDPport(6103))
+            End Using
         Finally
             relay.Dispose()
         End Try
