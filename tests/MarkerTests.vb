@@ -78,7 +78,6 @@ Public Class MarkerTests
         Try
             Dim reader As New WMReader()
             Dim heard = Hear(reader)
-            SpinWait.SpinUntil(Function() IPGlobalProperties.GetIPGlobalProperties().GetActiveUdpListeners().Any(Function(e) e.Port = 6102), 5000)
             Send(6102, 0, 0, 0, 0, 1)
             Send(6102, Marker(4))
             For Each post As Integer() In {New Integer() {1, 12288, 3}, New Integer() {2, 4096, 1}, New Integer() {3, 8192, 2}}
