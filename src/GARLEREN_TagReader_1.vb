@@ -25,13 +25,10 @@ Public Class WMReader
     Select Case tmp
       Case WID_MESSAGE.WID_START_OF_TRAIN_MSG
         RaiseEvent OnStartTrain(lParam)
-        Exit Select
       Case WID_MESSAGE.WID_WHEEL_MSG
         RaiseEvent OnWheel(lParam)
-        Exit Select
       Case WID_MESSAGE.WID_END_OF_TRAIN_MSG
         RaiseEvent OnEndTrain(lParam)
-        Exit Select
     End Select
   End Sub
 

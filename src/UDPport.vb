@@ -62,7 +62,6 @@ Public Class UDPport
                 Select Case data(5)
                     Case 1
                         PostMessage(lHdl, WM_COMMDEVICE, 12288, 3)
-                        Exit Select
                     Case 2
                         PostMessage(lHdl, WM_COMMDEVICE, 4096, 1)
                     Case 3
