@@ -9,7 +9,6 @@ Public Class TagTranslate
     Public Function Tag_Xlate(Param_In As String, Param_Mode As Integer, Param_AxleNumb As Integer) As String
         Dim Acode As String = ""
         Dim Bcode As String = ""
-        Dim Ccode As String = ""
         Dim DecodedTag As String = ""
 
         'Results
@@ -32,17 +31,16 @@ Public Class TagTranslate
 
         Dim UT1 As String
 
-        Ccode = Param_In
         ' Any length other than 20, including an empty string, is rejected.
-        If Len(Ccode) <> 20 Then Return ""
+        If Len(Param_In) <> 20 Then Return ""
 
 
         Dim index As Integer
         'UT-6 decode
-        For index = 1 To Len(Ccode)
+        For index = 1 To Len(Param_In)
             ' Each character code from 32 to 95 carries six bits, and one outside that range fails
             ' the whole read.
-            Acode = Asc(Mid$(Ccode, index, 1))
+            Acode = Asc(Mid$(Param_In, index, 1))
 
             Bcode = ASCII6ToBin(Acode)
             If Len(Bcode) > 0 Then
@@ -54,7 +52,7 @@ Public Class TagTranslate
 
         Next
 
-        If index < Len(Ccode) - 1 And Len(Bcode) < 1 Then Return ""
+        If index < Len(Param_In) - 1 And Len(Bcode) < 1 Then Return ""
 
 
         ' 20 characters of 6 bits each give the 120 bits that the fixed, 1-based offsets below
@@ -281,11 +279,9 @@ Public Class TagTranslate
     ''' </summary>
     Private Function Bin2Dec(ByVal sS As String) As Integer
 
-        Dim SBinary As String
         Dim ZChecker As Integer
 
-        SBinary = sS
-        ZChecker = Len(SBinary)
+        ZChecker = Len(sS)
         Dim BaseCounter As Integer
         Dim DecimalS As Integer
 
@@ -294,7 +290,7 @@ Public Class TagTranslate
 
         Do While ZChecker > 0
             'get next digit from right
-            If Mid(SBinary, ZChecker, 1) = "1" Then DecimalS = DecimalS + BaseCounter
+            If Mid(sS, ZChecker, 1) = "1" Then DecimalS = DecimalS + BaseCounter
             ZChecker = ZChecker - 1
             BaseCounter = BaseCounter * 2
         Loop
