@@ -21,8 +21,8 @@ Public Class WMReader
   Private Sub ProcessParams(wParam As Int32, lParam As Int32)
     ' Bits 12–15 of wParam hold the message type, since shift binds tighter than And. For example,
     ' &H2000 gives 2, a wheel. Values other than 1–3 raise no event.
-    Dim tmp As WID_MESSAGE = wParam >> 12 And &HF
-    Select Case tmp
+    Dim messageType As WID_MESSAGE = wParam >> 12 And &HF
+    Select Case messageType
       Case WID_MESSAGE.WID_START_OF_TRAIN_MSG
         RaiseEvent OnStartTrain(lParam)
       Case WID_MESSAGE.WID_WHEEL_MSG

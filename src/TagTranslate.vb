@@ -279,19 +279,19 @@ Public Class TagTranslate
     ''' </summary>
     Private Function Bin2Dec(ByVal sS As String) As Integer
 
-        Dim ZChecker As Integer
+        Dim Position As Integer
 
-        ZChecker = Len(sS)
+        Position = Len(sS)
         Dim BaseCounter As Integer
         Dim DecimalS As Integer
 
         BaseCounter = 1
         DecimalS = 0
 
-        Do While ZChecker > 0
+        Do While Position > 0
             'get next digit from right
-            If Mid(sS, ZChecker, 1) = "1" Then DecimalS = DecimalS + BaseCounter
-            ZChecker = ZChecker - 1
+            If Mid(sS, Position, 1) = "1" Then DecimalS = DecimalS + BaseCounter
+            Position = Position - 1
             BaseCounter = BaseCounter * 2
         Loop
 
