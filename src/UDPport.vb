@@ -61,11 +61,11 @@ Public Class UDPport
                 ' 12288/3, 4096/1 and 8192/2. Shorter packets are skipped.
                 Select Case data(5)
                     Case 1
-                        PostMessage(lHdl, WM_COMMDEVICE, 12288, 3)
+                        PostMessage(lHdl, WM_COMMDEVICE, 12288, WID_MESSAGE.WID_START_OF_TRAIN_MSG)
                     Case 2
-                        PostMessage(lHdl, WM_COMMDEVICE, 4096, 1)
+                        PostMessage(lHdl, WM_COMMDEVICE, 4096, WID_MESSAGE.WID_END_OF_TRAIN_MSG)
                     Case 3
-                        PostMessage(lHdl, WM_COMMDEVICE, 8192, 2)
+                        PostMessage(lHdl, WM_COMMDEVICE, 8192, WID_MESSAGE.WID_WHEEL_MSG)
                 End Select
 
             End While
